@@ -41,6 +41,7 @@ Public Module CommonLogic
         Dim tVal As Integer
         Dim holdSum As Integer = 0
         Dim holdSumHex As String
+        sT = sT.Replace(" ", "")
         For i = Convert.ToInt16(startHex, 16) To Convert.ToInt16(endHex, 16) - 1
             tVal = Convert.ToInt16(sT.Substring(i * 2, 2), 16)
             holdSum = holdSum + tVal

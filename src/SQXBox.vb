@@ -59,7 +59,7 @@ Public Class SQXBox
     End Function
 
     ''' <summary>
-    ''' connect sets this True after an open attempt that does not throw, and Disconnect sets it
+    ''' connect sets this True after a successful open and board read, and Disconnect sets it
     ''' False.
     ''' </summary>
     Property connected As Boolean Implements intCodingBoxDll.connected
@@ -191,6 +191,7 @@ Public Class SQXBox
                     ' boardFamCode now holds the enum's numeric value as text, which is converted
                     ' back on this assignment.
                     currentVersion = boardFamCode
+                    connected = True
                 Else
                     'failed to connect
                     WriteLine("Failed to connect to QSFP-DD Board - Error Code: " & ft_status)
@@ -202,7 +203,6 @@ Public Class SQXBox
                 Write(ex.StackTrace)
                 Return -1
             End Try
-            connected = True
             ' Returns the open status: 0 on success, otherwise the driver's error code.
             Return ft_status
         End If
@@ -546,8 +546,8 @@ Public Class SQXBox
             Return IIf((((Convert.ToInt32(ReadI2C(56, 0, 1, 1, 1), 16) And 32) / 32) = 0), False, True)
         End Get
         Set(ByVal laserOn As Boolean)
-            Dim v As Integer = CInt(laserOn)
-            WriteI2C(56, 0, {((32 * v) Or ReadI2C(56, 0, 1, 1, 1))})
+            Dim v As Integer = Convert.ToInt32(ReadI2C(56, 0, 1, 1, 1), 16)
+            WriteI2C(56, 1, {If(laserOn, v Or 32, v And 223)})
         End Set
     End Property
 
@@ -586,13 +586,13 @@ Public Class SQXBox
         Dim laserByteToSend
         Dim laserByteToOr
         Dim laserByteToAnd
-        ' On Ver23 boards, an SFP sets bit value 32 and an XFP sets bit value 4. On other boards,
+        ' On Ver23 boards, an SFP sets bit value 32 and an XFP sets bit value 64. On other boards,
         ' either one sets bit value 32, while a QSFP or QSFP-DD returns with nothing written.
         If currentVersion.Equals(BoardVersion.Ver23) Then
             If Not Me.SFPNotInserted Then
                 laserByteToOr = 32
             ElseIf Not Me.XFPNotInserted Then
-                laserByteToOr = 4
+                laserByteToOr = 64
             End If
         Else
             If Not Me.SFPNotInserted Or Not Me.XFPNotInserted Then

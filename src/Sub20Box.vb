@@ -715,7 +715,7 @@ Public Class Sub20Box
         Catch ex As Exception
             MsgBox(ex.Message)
             Console.Write(ex.StackTrace)
-            Return True
+            Return False
         End Try
 
     End Function
@@ -1012,9 +1012,9 @@ Public Class Sub20Box
                 If addressSize > 1 Then
                     Dim bytes As Byte() = BitConverter.GetBytes(readValue)
                     ' BitConverter gives the low byte first on little-endian machines, so this
-                    ' stores the high byte of the register first.
-                    result(i2cDataIndex + 0) = bytes(1)
-                    result(i2cDataIndex + 1) = bytes(0)
+                    ' stores the high byte of the register first, at the register's own pair.
+                    result(i2cDataIndex * addressSize + 0) = bytes(1)
+                    result(i2cDataIndex * addressSize + 1) = bytes(0)
                 Else
                     ' The Integer is converted to Byte here, so the register value must lie
                     ' between 0 and 255 for the conversion to succeed.
@@ -1830,7 +1830,7 @@ Public Class Sub20Box
 
     Public Function ByteArrayToHex(bytes_Input As Byte()) As String
         ' Capacity is two characters per byte; an empty array gives an empty string.
-        Dim hexString As New Text.StringBuilder(bytes_Input.Length * 2)
+        Dim hexString As New System.Text.StringBuilder(bytes_Input.Length * 2)
 
         For Each b As Byte In bytes_Input
             ' Hex gives uppercase digits with no leading zero, so single digits are padded; for
