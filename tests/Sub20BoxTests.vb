@@ -75,6 +75,8 @@ Public Class Sub20BoxTests
         Assert.True(box.ConnectDaughterBoard("Q/SFP", "Breakout 1", label, Pins()))
         Assert.Equal("Port 1", label.Text)
         Assert.Equal("SFP", box.GetDaughterFormFactor)
+        Assert.True(box.ConnectDaughterBoard("QSFP-DD", "Breakout 2", label, Pins()))
+        Assert.Equal("SFP", box.GetDaughterFormFactor)
         Assert.Equal(New Byte() {7, 7}, Expander(1).Skip(6).Take(2).ToArray())
         Assert.Equal(0, Expander(1)(2))
     End Sub
