@@ -24,7 +24,8 @@ Module Program
     Sub Main()
         ' FT4222: expander at 56 with an SFP seated (the XFP and QSFP presence bits set), main board
         ' serial at 87, SFP module at 80 with its vendor name at byte 20.
-        D2XX_Unit_NET.Memory(56) = Memory(Chr(&H1C))
+        D2XX_Unit_NET.Memory(56) = New Byte(255) {}
+        D2XX_Unit_NET.Memory(56)(0) = &H1C
         D2XX_Unit_NET.Memory(87) = Memory("SQX-024-0001-CN00000001")
         D2XX_Unit_NET.Memory(80) = Memory("FIRST VENDOR    ", 20)
         ' SUB-20: adapter serial, an SFP board on port 1 with a module seated, a QSFP-DD board on port 2.

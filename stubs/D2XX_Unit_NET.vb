@@ -50,7 +50,7 @@ Public Module D2XX_Unit_NET
         For i As Integer = 1 To size - 1
             mem((data(0) + i - 1) Mod mem.Length) = data(i)
         Next
-        pointers(slaveAddress) = (data(0) + Math.Max(size - 1, 0)) Mod mem.Length
+        pointers(slaveAddress) = (data(0) + size - 1) Mod mem.Length
         If slaveAddress = ExpanderAddress Then
             ' Input register 0 shows output register 1 on the pins that register 3 makes outputs.
             mem(0) = (mem(1) And Not mem(3)) Or (mem(0) And mem(3))

@@ -13,13 +13,17 @@ Module Bench
     End Function
 
     ''' <summary>Expander at 56 with the module presence bits, serial EEPROM at 87, a module at 80.</summary>
-    Function ConnectedSqx(serial As String, presence As Byte) As SQXBox
+    Sub SqxBench(serial As String, presence As Byte)
         D2XX_Unit_NET.AttachedDevice = "FT4222 A"
         D2XX_Unit_NET.Memory.Clear()
         D2XX_Unit_NET.Memory(56) = New Byte(255) {}
         D2XX_Unit_NET.Memory(56)(0) = presence
         D2XX_Unit_NET.Memory(87) = Filled(serial)
         D2XX_Unit_NET.Memory(80) = New Byte(255) {}
+    End Sub
+
+    Function ConnectedSqx(serial As String, presence As Byte) As SQXBox
+        SqxBench(serial, presence)
         Dim box As New SQXBox
         Assert.Equal(0, box.connect())
         Return box

@@ -40,10 +40,7 @@ Public Class SQXBoxTests
 
     <Fact>
     Public Sub ConnectWithLettersInTheFamilyCodeShowsAMessageAndReturnsMinusOne()
-        D2XX_Unit_NET.AttachedDevice = "FT4222 A"
-        D2XX_Unit_NET.Memory.Clear()
-        D2XX_Unit_NET.Memory(56) = New Byte(255) {}
-        D2XX_Unit_NET.Memory(87) = Filled("SQX-ABC-0001-CN00000000")
+        SqxBench("SQX-ABC-0001-CN00000000", SfpSeated)
         Dim box As New SQXBox
         Dim result As Integer
         Assert.Equal(1, MessageBoxesClosedDuring(Sub() result = box.connect()))
