@@ -198,9 +198,12 @@ Public Class SQXBox
                 End If
             Catch ex As Exception
                 ' Any exception from opening or from the board reads is shown to the user and
-                ' returned as -1. connected is left as it was.
+                ' returned as -1. connected is left as it was, and the device is closed so that a
+                ' later connect opens it again.
                 MsgBox(ex.Message)
                 Write(ex.StackTrace)
+                D2XX_Unit_NET.FT_Close(handle)
+                handle = 0
                 Return -1
             End Try
             ' Returns the open status: 0 on success, otherwise the driver's error code.
@@ -651,7 +654,7 @@ Public Class SQXBox
         End If
 
         laserOn = False
-        If Not (laserByteToSend = Nothing) Then
+        If Not laserByteToSend Is Nothing Then
             WriteI2C(56, 1, {laserByteToSend})
         End If
     End Sub
@@ -676,7 +679,7 @@ Public Class SQXBox
         LPMODEByteToSend = (Convert.ToByte(existingReg, 16) And lpModeByte)
 
         lpModeOn = False
-        If Not (LPMODEByteToSend = Nothing) Then
+        If Not LPMODEByteToSend Is Nothing Then
             WriteI2C(56, 1, {LPMODEByteToSend})
         End If
     End Sub

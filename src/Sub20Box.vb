@@ -546,7 +546,7 @@ Public Class Sub20Box
             Dim result As Boolean = Sub2.I2C_BB_SetConfig(3, 300)
 
             ' If the direction setup fails, the function returns before connected is set, so the
-            ' box stays reported as disconnected.
+            ' box stays reported as disconnected and the adapter is closed again.
             If Sub2.GPIO_SetConfig(&H4F02C7F, UInt32.MaxValue) = True Then
                 ' Direction config succeeded
                 Console.WriteLine("Set input and output for Sub20Box")
@@ -554,6 +554,7 @@ Public Class Sub20Box
                 ' Direction config failed
                 ' Use GetLastError() function to get details.
                 Console.WriteLine("Failed to set input and output for Sub20Box")
+                Sub2.Close()
                 Return False
             End If
 
@@ -565,7 +566,7 @@ Public Class Sub20Box
         Catch ex As Exception
             MsgBox(ex.Message)
             Console.Write(ex.StackTrace)
-            Return True
+            Return False
         End Try
         Return connected
     End Function
