@@ -141,7 +141,6 @@ Public Class SQXBox
         'Connect to QSFP DUT Board----------------------------------------------------------------------------------------
         'var declarations
         Dim ft_status As Integer
-        Dim buf(0) As Byte
         Dim cbuf(2) As Byte
 
         ' A nonzero handle means a device is already open, so the call returns 0 without touching
@@ -173,7 +172,7 @@ Public Class SQXBox
                     ' Read-modify-write that clears bit value 128 in the register at 56.
                     Me.ChangeLEDGreen() 'Ensure the LED is green
                     Me.waitFor(100, I2CAddress)
-                    Dim currLEDs = ReadI2C(56, 0, 1, 1, 1)
+                    ReadI2C(56, 0, 1, 1, 1)
                     'Check the board version; the format is different pre and post board version 23. Version is encoded as part of the main board serial number
                     Dim serialNumber As String = GetMainBoardSerialNumber()
                     ' Characters 5 to 7 of the serial are parsed as a family number. For example,
@@ -342,7 +341,7 @@ Public Class SQXBox
         If I2CAddress = 0 Then MsgBox("No I2C Address set")
 
         'Recieve byte
-        Dim result As Integer = D2XX_Unit_NET.FT4222_I2CMaster_Read(handle, _I2CAddress, _ByteData, 1, _ft442Size)
+        D2XX_Unit_NET.FT4222_I2CMaster_Read(handle, _I2CAddress, _ByteData, 1, _ft442Size)
         ' The byte returned is read back from _ByteData, which the driver call fills.
         Return _ByteData
     End Function
@@ -370,7 +369,7 @@ Public Class SQXBox
             retStr = retStr & Hex(rdSingleByte).PadLeft(2, "0")
         Next
 
-        Return CStr(retStr)
+        Return retStr
     End Function
 
     Public Function ReadI2C(ByVal I2cAddress As Integer, ByVal offset As Byte, ByVal length As Integer, Optional ByVal byteWriteSize As Integer = 1, Optional ByVal addressSize As Integer = 1) As String Implements intCodingBoxDll.ReadI2C
@@ -382,7 +381,6 @@ Public Class SQXBox
 
     '@Comments:length and offset are used interchangeably see wrI2C and use appropriately
     Public Function rdI2CBytes(ByVal I2cAddress As Integer, ByVal offset As Byte, ByVal length As Integer, Optional ByVal byteWriteSize As Integer = 1, Optional ByVal addressSize As Integer = 1) As Byte() Implements intCodingBoxDll.rdI2CBytes
-        Dim retStr As String = ""
         ' Setting the chunk size equal to length makes the loop below run once, reading every byte
         ' in a single transfer. Whatever byteWriteSize value was passed in has no effect.
         byteWriteSize = length
@@ -402,7 +400,7 @@ Public Class SQXBox
             Dim count As Integer = 0
             'Recieve bytes
             '@DOCCTVSUB@ COMMUNICATION TOOLS / I2C - FTDI / ACCESS TO D2XX I2C MASTER FUNCTION: FT4222_I2CMaster_Read
-            Dim result As Integer = D2XX_Unit_NET.FT4222_I2CMaster_Read(handle, _I2CAddress, _ByteArray(0), _ByteArray.Length, _ft442Size)
+            D2XX_Unit_NET.FT4222_I2CMaster_Read(handle, _I2CAddress, _ByteArray(0), _ByteArray.Length, _ft442Size)
             ' Copies the shared buffer into the result starting at index i.
             For Each bite As Byte In _ByteArray
                 totalByteArray(i + count) = bite
@@ -727,7 +725,7 @@ Public Class SQXBox
         GPIOReset()
 
         waitFor(100)
-        Dim eorreadstate3 = ReadI2C(56, 0, 1, 1, 1)
+        ReadI2C(56, 0, 1, 1, 1)
         waitFor(100)
     End Sub
 
@@ -752,9 +750,9 @@ Public Class SQXBox
         waitFor(100)
         powerOn = False
 
-        Dim eorreadstate2 = ReadI2C(56, 0, 1, 1, 1)
+        ReadI2C(56, 0, 1, 1, 1)
         waitFor(100)
-        Dim eorreadstate3 = ReadI2C(56, 0, 1, 1, 1)
+        ReadI2C(56, 0, 1, 1, 1)
     End Sub
 
     '@Comments: Not necessary for old board type
@@ -775,7 +773,7 @@ Public Class SQXBox
         WriteI2C(56, 1, {power})
         waitFor(100)
 
-        Dim eorreadstate2 = ReadI2C(56, 0, 1, 1, 1)
+        ReadI2C(56, 0, 1, 1, 1)
         waitFor(100)
     End Sub
 
@@ -790,7 +788,7 @@ Public Class SQXBox
         WriteI2C(56, 1, {power})
         waitFor(100)
 
-        Dim eorreadstate2 = ReadI2C(56, 0, 1, 1, 1)
+        ReadI2C(56, 0, 1, 1, 1)
         waitFor(100)
     End Sub
 
@@ -805,7 +803,7 @@ Public Class SQXBox
         WriteI2C(56, 1, {power})
         waitFor(100)
 
-        Dim eorread = ReadI2C(56, 0, 1, 1, 1)
+        ReadI2C(56, 0, 1, 1, 1)
         waitFor(100)
     End Sub
 
