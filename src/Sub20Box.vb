@@ -526,8 +526,6 @@ Public Class Sub20Box
     Public Function connect() As Integer Implements intCodingBoxDll.connect
         Try
             Dim device As Integer = 0
-            Dim outputValue As Byte() = New Byte(0) {}
-            Dim LBCData As Byte() = New Byte(2) {}
 
             'Sub20
             Sub2 = New Xdimax.Sub20
@@ -543,7 +541,7 @@ Public Class Sub20Box
             End If
 
             ' ConnectPortX applies this same bit-bang configuration again after every port switch.
-            Dim result As Boolean = Sub2.I2C_BB_SetConfig(3, 300)
+            Sub2.I2C_BB_SetConfig(3, 300)
 
             ' If the direction setup fails, the function returns before connected is set, so the
             ' box stays reported as disconnected and the adapter is closed again.
@@ -865,7 +863,7 @@ Public Class Sub20Box
                 ' result1 stays True only if both succeeded.
                 result1 = Sub2.I2C_Write(&H23, &H2, 1, GPIOModified) AndAlso result1
                 Dim dataCheck As Byte() = New Byte(1) {}
-                Dim readResult As Boolean = Sub2.I2C_Read(&H23, &H0, 1, dataCheck)
+                Sub2.I2C_Read(&H23, &H0, 1, dataCheck)
 
                 If Not result1 Then
                     Return False
@@ -970,7 +968,7 @@ Public Class Sub20Box
                 Return False
             End If
 
-            Dim result As Boolean = Sub2.I2C_BB_SetConfig(3, 300)
+            Sub2.I2C_BB_SetConfig(3, 300)
 
             Return True
         End If
@@ -1009,7 +1007,7 @@ Public Class Sub20Box
                 ' Read data from Coder
                 Dim readValue As Integer
                 ' The register value comes back through readValue, which is passed by reference.
-                Dim z As Boolean = Sub2.Mdio45_Read(&H0, &H1, readValue)
+                Sub2.Mdio45_Read(&H0, &H1, readValue)
                 If addressSize > 1 Then
                     Dim bytes As Byte() = BitConverter.GetBytes(readValue)
                     ' BitConverter gives the low byte first on little-endian machines, so this
@@ -1061,14 +1059,14 @@ Public Class Sub20Box
                 ' Calculate which actual register to write to, e.g. In a 2 byte register I2C_Address = &h3200 e.g 3200 + ofset passed in + 0 or 1 depending on which datum we are passing
                 Dim register As Integer = (I2CWriteAddress + offset + dataIndex)
                 ' Set up address which indicated which register to write to
-                Dim address As Object = CustomMdio45_Address(&H0, &H1, register)    ' Set port and register number
+                CustomMdio45_Address(&H0, &H1, register)    ' Set port and register number
                 ' After each write the address is set again and the register read back. A failed
                 ' write returns immediately and leaves the later bytes unwritten; an empty Data
                 ' array returns 0.
                 retValue = CustomMdio45_Write(&H0, &H1, wrDataBuf)
                 Dim readValue As Integer
-                address = CustomMdio45_Address(&H0, &H1, register)
-                Dim rd As Boolean = Sub2.Mdio45_Read(&H0, &H1, readValue)
+                CustomMdio45_Address(&H0, &H1, register)
+                Sub2.Mdio45_Read(&H0, &H1, readValue)
                 ' A failed write leaves 0 here, and Not 0 is -1, which counts as true, so the loop
                 ' exits and returns 0.
                 If Not retValue Then
@@ -1131,7 +1129,7 @@ Public Class Sub20Box
     ''' connect first.
     ''' </summary>
     Public Sub Disconnect() Implements intCodingBoxDll.Disconnect
-        Dim result As Boolean = Sub2.Close()
+        Sub2.Close()
         connected = False
     End Sub
 
@@ -1676,7 +1674,6 @@ Public Class Sub20Box
             daughterBoardSerial = GetDaughterBoardSerialNumber()
             PowerOffPortX(BoardPort.Three)
             If Not daughterBoardSerial.Contains(Chr(0)) Then
-                Dim boardFormFactor As DaughterFormFactor = CheckDaughterboardFormFactor(daughterBoardSerial)
                 returnDictionary.Item("Port3") = daughterBoardSerial
             End If
         End If
@@ -1685,7 +1682,6 @@ Public Class Sub20Box
             daughterBoardSerial = GetDaughterBoardSerialNumber()
             PowerOffPortX(BoardPort.Four)
             If Not daughterBoardSerial.Contains(Chr(0)) Then
-                Dim boardFormFactor As DaughterFormFactor = CheckDaughterboardFormFactor(daughterBoardSerial)
                 returnDictionary.Item("Port4") = daughterBoardSerial
             End If
         End If
@@ -1694,7 +1690,6 @@ Public Class Sub20Box
             daughterBoardSerial = GetDaughterBoardSerialNumber()
             PowerOffPortX(BoardPort.Five)
             If Not daughterBoardSerial.Contains(Chr(0)) Then
-                Dim boardFormFactor As DaughterFormFactor = CheckDaughterboardFormFactor(daughterBoardSerial)
                 returnDictionary.Item("Port5") = daughterBoardSerial
             End If
         End If
