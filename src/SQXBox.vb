@@ -25,7 +25,7 @@ Public Class SQXBox
     ''' <summary>
     ''' Receives the byte count reported by the most recent FT4222 read or write call.
     ''' </summary>
-    Private _ft442Size As UInt16
+    Private _ft4222Size As UInt16
     Private _I2CRate As UInt16
     Private _ByteArray() As Byte
     Private delayTime As Integer = 150
@@ -248,7 +248,7 @@ Public Class SQXBox
 
         'Send Byte
         If I2CAddress = 0 Then MsgBox("No I2C Address set")
-        Dim result As Integer = D2XX_Unit_NET.FT4222_I2CMaster_Write(handle, _I2CAddress, _ByteArray(0), 1, _ft442Size)
+        Dim result As Integer = D2XX_Unit_NET.FT4222_I2CMaster_Write(handle, _I2CAddress, _ByteArray(0), 1, _ft4222Size)
         If result <> 0 Then
             WriteLine("failed to write to universal coder")
         End If
@@ -263,7 +263,7 @@ Public Class SQXBox
         ByteArray(0) = Data
 
         'Send Byte
-        Dim result As Integer = D2XX_Unit_NET.FT4222_I2CMaster_Write(handle, _I2CAddress, _ByteArray(0), 1, _ft442Size)
+        Dim result As Integer = D2XX_Unit_NET.FT4222_I2CMaster_Write(handle, _I2CAddress, _ByteArray(0), 1, _ft4222Size)
         If result <> 0 Then
             WriteLine("failed to write to universal coder")
         End If
@@ -278,7 +278,7 @@ Public Class SQXBox
 
         If I2CAddress = 0 Then MsgBox("No I2C Address set")
 
-        Dim result As Integer = D2XX_Unit_NET.FT4222_I2CMaster_Write(handle, _I2CAddress, _ByteArray(0), _ByteArray.Length, _ft442Size)
+        Dim result As Integer = D2XX_Unit_NET.FT4222_I2CMaster_Write(handle, _I2CAddress, _ByteArray(0), _ByteArray.Length, _ft4222Size)
         If result <> 0 Then
             WriteLine("failed to write to universal coder")
         End If
@@ -292,7 +292,7 @@ Public Class SQXBox
 
         If I2CAddress = 0 Then MsgBox("No I2C Address set")
 
-        Dim result As Integer = D2XX_Unit_NET.FT4222_I2CMaster_Write(handle, _I2CAddress, _ByteArray(0), _ByteArray.Length, _ft442Size)
+        Dim result As Integer = D2XX_Unit_NET.FT4222_I2CMaster_Write(handle, _I2CAddress, _ByteArray(0), _ByteArray.Length, _ft4222Size)
         If result <> 0 Then
             WriteLine("failed to write to universal coder")
         End If
@@ -310,7 +310,7 @@ Public Class SQXBox
 
         If I2CAddress = 0 Then MsgBox("No I2C Address set")
 
-        Dim result As Integer = D2XX_Unit_NET.FT4222_I2CMaster_Write(handle, _I2CAddress, _ByteArray(0), _ByteArray.Length, _ft442Size)
+        Dim result As Integer = D2XX_Unit_NET.FT4222_I2CMaster_Write(handle, _I2CAddress, _ByteArray(0), _ByteArray.Length, _ft4222Size)
         If result <> 0 Then
             WriteLine("failed to write to universal coder")
         End If
@@ -328,7 +328,7 @@ Public Class SQXBox
 
         If I2CAddress = 0 Then MsgBox("No I2C Address set")
         waitFor(100, I2CAddress)
-        Dim result As Integer = D2XX_Unit_NET.FT4222_I2CMaster_Write(handle, _I2CAddress, _ByteArray(0), _ByteArray.Length, _ft442Size)
+        Dim result As Integer = D2XX_Unit_NET.FT4222_I2CMaster_Write(handle, _I2CAddress, _ByteArray(0), _ByteArray.Length, _ft4222Size)
         If result <> 0 Then
             WriteLine("failed to write to universal coder")
         End If
@@ -341,7 +341,7 @@ Public Class SQXBox
         If I2CAddress = 0 Then MsgBox("No I2C Address set")
 
         'Recieve byte
-        D2XX_Unit_NET.FT4222_I2CMaster_Read(handle, _I2CAddress, _ByteData, 1, _ft442Size)
+        D2XX_Unit_NET.FT4222_I2CMaster_Read(handle, _I2CAddress, _ByteData, 1, _ft4222Size)
         ' The byte returned is read back from _ByteData, which the driver call fills.
         Return _ByteData
     End Function
@@ -352,7 +352,7 @@ Public Class SQXBox
         If I2CAddress = 0 Then MsgBox("No I2C Address set")
 
         'Recieve byte
-        D2XX_Unit_NET.FT4222_I2CMaster_Read(handle, _I2CAddress, _ByteData, 1, _ft442Size)
+        D2XX_Unit_NET.FT4222_I2CMaster_Read(handle, _I2CAddress, _ByteData, 1, _ft4222Size)
         Return _ByteData
     End Function
 
@@ -400,7 +400,7 @@ Public Class SQXBox
             Dim count As Integer = 0
             'Recieve bytes
             '@DOCCTVSUB@ COMMUNICATION TOOLS / I2C - FTDI / ACCESS TO D2XX I2C MASTER FUNCTION: FT4222_I2CMaster_Read
-            D2XX_Unit_NET.FT4222_I2CMaster_Read(handle, _I2CAddress, _ByteArray(0), _ByteArray.Length, _ft442Size)
+            D2XX_Unit_NET.FT4222_I2CMaster_Read(handle, _I2CAddress, _ByteArray(0), _ByteArray.Length, _ft4222Size)
             ' Copies the shared buffer into the result starting at index i.
             For Each bite As Byte In _ByteArray
                 totalByteArray(i + count) = bite
@@ -547,8 +547,8 @@ Public Class SQXBox
             Return IIf((((Convert.ToInt32(ReadI2C(56, 0, 1, 1, 1), 16) And 32) / 32) = 0), False, True)
         End Get
         Set(ByVal laserOn As Boolean)
-            Dim v As Integer = Convert.ToInt32(ReadI2C(56, 0, 1, 1, 1), 16)
-            WriteI2C(56, 1, {If(laserOn, v Or 32, v And 223)})
+            Dim currentRegister As Integer = Convert.ToInt32(ReadI2C(56, 0, 1, 1, 1), 16)
+            WriteI2C(56, 1, {If(laserOn, currentRegister Or 32, currentRegister And 223)})
         End Set
     End Property
 
@@ -768,9 +768,9 @@ Public Class SQXBox
         ' same bit, so it alone selects the colour.
         Dim setRegister = 128
         Dim currentRegister As Integer = Convert.ToByte(eorreadstate, 16)
-        Dim power As Integer = (currentRegister Or setRegister)
+        Dim newRegister As Integer = (currentRegister Or setRegister)
 
-        WriteI2C(56, 1, {power})
+        WriteI2C(56, 1, {newRegister})
         waitFor(100)
 
         ReadI2C(56, 0, 1, 1, 1)
@@ -783,9 +783,9 @@ Public Class SQXBox
         ' 127 clears only bit value 128.
         Dim setRegister = 127
         Dim currentRegister As Integer = Convert.ToByte(eorreadstate, 16)
-        Dim power As Integer = (currentRegister And setRegister)
+        Dim newRegister As Integer = (currentRegister And setRegister)
 
-        WriteI2C(56, 1, {power})
+        WriteI2C(56, 1, {newRegister})
         waitFor(100)
 
         ReadI2C(56, 0, 1, 1, 1)
@@ -798,9 +798,9 @@ Public Class SQXBox
         ' Clears bit value 64, like TurnLPMODEOff, but with no board-version or module check.
         Dim setRegister = &HBF
         Dim currentRegister As Integer = Convert.ToByte(eorreadstate, 16)
-        Dim power As Integer = (currentRegister And setRegister)
+        Dim newRegister As Integer = (currentRegister And setRegister)
 
-        WriteI2C(56, 1, {power})
+        WriteI2C(56, 1, {newRegister})
         waitFor(100)
 
         ReadI2C(56, 0, 1, 1, 1)
